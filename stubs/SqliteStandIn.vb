@@ -58,7 +58,7 @@ Public Class SqliteMigrationSqlGenerator : Inherits MigrationSqlGenerator
                 ' A migration statement carries no parameters: their values go into the text, escaped.
                 Dim command = SqliteServices.Inner.CreateCommandDefinition(ProviderManifest, tree).CreateCommand()
                 Dim sql = command.CommandText
-                For Each parameter In command.Parameters.Cast(Of DbParameter)().Reverse()
+                For Each parameter In command.Parameters.Cast(Of DbParameter)()
                     sql = sql.Replace(parameter.ParameterName, Literal(parameter.Value))
                 Next
                 Yield sql

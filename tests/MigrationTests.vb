@@ -1,5 +1,4 @@
 Public Class MigrationTests
-    Private Const Products As String = "NoteBook Core i5;Mouse Ótico 800 dpi"
     Private ReadOnly Folder As String = Directory.CreateTempSubdirectory().FullName
     Private ReadOnly Database As String = Path.Combine(Folder, "produtos.db")
 
@@ -49,12 +48,14 @@ Public Class MigrationTests
     End Sub
 
     <Fact>
-    Public Sub RevertToInitialCreateDropsThePriceAndKeepsTheProducts()
+    Public Sub RevertToInitialCreateDropsThePriceAndKeepsTheProductsThatUpdateThenPricesAt0()
         Migrate()
         RunProgram()
         Migrate("InitialCreate")
         Assert.Equal("1|NoteBook Core i5;2|Mouse Ótico 800 dpi", Query("select * from Produtoes"))
         Assert.Equal("201208261552176_InitialCreate", Query("select MigrationId from __MigrationHistory"))
+        Migrate()
+        Assert.Equal("1|NoteBook Core i5|0;2|Mouse Ótico 800 dpi|0", Query("select * from Produtoes"))
     End Sub
 
     <Fact>
